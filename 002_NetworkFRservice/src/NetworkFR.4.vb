@@ -288,7 +288,7 @@ Partial Public Class NetworkFR
                         CallByName(_comApplication, StringTable.StringLookup.GetString(4272), CallType.Let, Threshold)
                         CallByName(_comApplication, StringTable.StringLookup.GetString(4286), CallType.Let, Margin)
                         CallByName(_comApplication, StringTable.StringLookup.GetString(4300), CallType.Let, Tolerance)
-                        CallByName(_comApplication, StringTable.StringLookup.GetString(4314), CallType.Let, Spacing)
+                        CallByName(_comApplication, StringTable.StringLookup.GetString(4314), CallType.Let, Amount)
                         If Label <> "" Then
                             Try
                                 ' The same four properties as the tax characters are used, with
