@@ -2,6 +2,7 @@
 ' model of the register. Its state lives as long as the process; what it prints goes, in order,
 ' to a tape file (DRVFR_TAPE, or DrvFR.tape.txt in the temp folder). Only the members that the
 ' programs call.
+Imports System.Drawing
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
@@ -37,7 +38,7 @@ Public Class DrvFR
            StatusProperty45, StatusProperty46, StatusProperty47, StatusProperty48, StatusProperty49 As Integer
 
     ''' <summary>Настройка драйвера из HKCU\Software\ShtrihM\DrvFR или значение по умолчанию.</summary>
-    Public Shared Function Setting(ByVal name As String, ByVal defaultValue As Integer) As Integer
+    Friend Shared Function Setting(ByVal name As String, ByVal defaultValue As Integer) As Integer
         ' The key is closed after each read: Mono reads a key anew only once no handle holds it.
         Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(SettingsKey)
             If key Is Nothing Then Return defaultValue
@@ -45,19 +46,19 @@ Public Class DrvFR
         End Using
     End Function
 
-    Function Done() As Integer
+    Private Function Done() As Integer
         ResultCode = 0
         ResultCodeDescription = "Ошибок нет"
         Return ResultCode
     End Function
 
-    Function Refuse(ByVal code As Integer, ByVal description As String) As Integer
+    Private Function Refuse(ByVal code As Integer, ByVal description As String) As Integer
         ResultCode = code
         ResultCodeDescription = description
         Return ResultCode
     End Function
 
-    Function Print(ByVal text As String) As Integer
+    Private Function Print(ByVal text As String) As Integer
         Dim tape As String = Environment.GetEnvironmentVariable("DRVFR_TAPE")
         If String.IsNullOrEmpty(tape) Then tape = Path.Combine(Path.GetTempPath(), "DrvFR.tape.txt")
         File.AppendAllText(tape, text & vbLf)
@@ -65,7 +66,7 @@ Public Class DrvFR
         Return Done()
     End Function
 
-    Shared Function ModeText() As String
+    Private Shared Function ModeText() As String
         If Mode = 2 Then Return "Открытая смена"
         Return "Закрытая смена"
     End Function
@@ -127,21 +128,18 @@ Public Class DrvFR
     Public Function ShowProperties() As Integer
         Using form As New Form, comNumber As New NumericUpDown, connectionType As New NumericUpDown, ok As New Button
             form.Text = "Свойства драйвера ФР"
-            form.ClientSize = New System.Drawing.Size(260, 110)
+            form.ClientSize = New Size(260, 110)
             comNumber.Value = Setting("ComNumber", 1)
             connectionType.Value = Setting("ConnectionType", 0)
             ok.Text = "OK"
             ok.DialogResult = DialogResult.OK
             form.AcceptButton = ok
-            Dim top As Integer = 10
-            For Each pair As Object() In {New Object() {"ComNumber", comNumber}, New Object() {"ConnectionType", connectionType}}
-                form.Controls.Add(New Label With {.Text = CStr(pair(0)), .Location = New System.Drawing.Point(10, top + 3)})
-                pair(1).Location = New System.Drawing.Point(130, top)
-                form.Controls.Add(pair(1))
-                top += 30
-            Next
-            ok.Location = New System.Drawing.Point(130, top)
-            form.Controls.Add(ok)
+            form.Controls.Add(New Label With {.Text = "ComNumber", .Location = New Point(10, 13)})
+            form.Controls.Add(New Label With {.Text = "ConnectionType", .Location = New Point(10, 43)})
+            comNumber.Location = New Point(130, 10)
+            connectionType.Location = New Point(130, 40)
+            ok.Location = New Point(130, 70)
+            form.Controls.AddRange({comNumber, connectionType, ok})
             If form.ShowDialog() = DialogResult.OK Then
                 Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(SettingsKey)
                     key.SetValue("ComNumber", CInt(comNumber.Value), RegistryValueKind.DWord)

@@ -118,7 +118,7 @@ Partial Public Class NetworkFR
         ''' <summary>
         ''' Ответ "код;описание" после команды ФР, с "!" впереди при ошибке; отключает драйвер.
         ''' </summary>
-        Function FRResult() As String
+        Private Function FRResult() As String
             Dim Success As Integer = CInt(_comApplication.ResultCode)
             Dim ErrorDescription As String = _comApplication.ResultCodeDescription.ToString
             _comApplication.Disconnect()
@@ -127,7 +127,7 @@ Partial Public Class NetworkFR
             Return Success.ToString & ";" & Translit(ErrorDescription)
         End Function
 
-        Function FRFailure(ByVal ex As Exception) As String
+        Private Function FRFailure(ByVal ex As Exception) As String
             If _comApplication IsNot Nothing Then _comApplication.Disconnect()
             _comApplication = Nothing
             Return "!" & Translit(ex.ToString)
