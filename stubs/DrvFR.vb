@@ -47,9 +47,7 @@ Public Class DrvFR
     End Function
 
     Private Function Done() As Integer
-        ResultCode = 0
-        ResultCodeDescription = "Ошибок нет"
-        Return ResultCode
+        Return Refuse(0, "Ошибок нет")
     End Function
 
     Private Function Refuse(ByVal code As Integer, ByVal description As String) As Integer
