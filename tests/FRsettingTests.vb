@@ -8,16 +8,17 @@ Public Class FRsettingTests
 
     ReadOnly answered As New List(Of Form)
     ReadOnly answering As New Timer With {.Interval = 100}
+    Dim answer As DialogResult = DialogResult.OK
 
     ''' <summary>
     ''' Opens the window as the program does; every modal window over it (the driver's settings,
-    ''' the message box) is answered with OK.
+    ''' the message box) is answered with OK, or with the answer that a test sets.
     ''' </summary>
     Function Open() As FRsetting.frsetting
         AddHandler answering.Tick, Sub()
                                        For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList()
                                            answered.Add(dialog)
-                                           dialog.DialogResult = DialogResult.OK
+                                           dialog.DialogResult = answer
                                        Next
                                    End Sub
         answering.Start()
@@ -51,6 +52,16 @@ Public Class FRsettingTests
             service.WaitUntilAnswering()
             Assert.Equal("значение", Registry.GetValue("HKEY_USERS\.DEFAULT\Software\ShtrihM\DrvFR\Copied", "Value", Nothing))
             Assert.NotEqual(before, File.ReadAllText(RunningService.Lock))
+            Assert.Equal("OK", service.Post("<Request Kind=""X""/>"))
+
+            ' With no settings to copy (the driver's window cancelled), the copy fails and the
+            ' service is started again all the same.
+            Registry.CurrentUser.DeleteSubKeyTree("Software\ShtrihM")
+            answer = DialogResult.Cancel
+            window = Open()
+            Assert.Throws(Of NullReferenceException)(Sub() CType(window.Controls("Button1"), Button).PerformClick())
+            window.Dispose()
+            service.WaitUntilAnswering()
             Assert.Equal("OK", service.Post("<Request Kind=""X""/>"))
         End Using
     End Sub

@@ -55,8 +55,9 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Sub UnreadableXmlRequestsWithoutRowsAndUnknownKindsAreAnswered()
+    Sub UnreadableXmlRequestsWithoutRowsUnknownKindsAndFailuresAreAnswered()
         Assert.StartsWith("!", service.Post("<Request Kind=""X"">"))
+        Assert.StartsWith("!", Request("ERROR"))
         Assert.Equal("OK", service.Post("<Request Kind=""X"" Id=""1""/>"))
         Assert.Equal("OK", Request("NOSUCHKIND"))
         Assert.Null(service.LastPrinted())

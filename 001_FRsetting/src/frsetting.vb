@@ -32,18 +32,23 @@ Public Class frsetting
 
 
 
-        RegCU = Registry.CurrentUser.OpenSubKey("Software\ShtrihM\")
-        ' .DEFAULT under HKEY_USERS is the LocalSystem account's hive; CreateSubKey opens the key
-        ' if it already exists.
-        RegLM = Registry.Users.CreateSubKey(".DEFAULT\Software\ShtrihM\")
-        frsetting.CopyTo(RegCU, RegLM)
-
+        ' The service is started again even when the copy fails.
         Try
-            p.StartInfo.UseShellExecute = False
-            p = Process.Start("Net", "Start  NetworkFR")
-            If Not p Is Nothing Then p.WaitForExit()
+            RegCU = Registry.CurrentUser.OpenSubKey("Software\ShtrihM\")
+            ' .DEFAULT under HKEY_USERS is the LocalSystem account's hive; CreateSubKey opens the key
+            ' if it already exists.
+            RegLM = Registry.Users.CreateSubKey(".DEFAULT\Software\ShtrihM\")
+            frsetting.CopyTo(RegCU, RegLM)
+            RegCU.Close()
+            RegLM.Close()
         Finally
-            If Not p Is Nothing Then p.Dispose()
+            Try
+                p.StartInfo.UseShellExecute = False
+                p = Process.Start("Net", "Start  NetworkFR")
+                If Not p Is Nothing Then p.WaitForExit()
+            Finally
+                If Not p Is Nothing Then p.Dispose()
+            End Try
         End Try
         MsgBox("Настройки скопированы")
         Close()
@@ -70,8 +75,9 @@ Public Class frsetting
         For Each subkeyName In src.GetSubKeyNames()
             Dim srcSubkey As Microsoft.Win32.RegistryKey = src.OpenSubKey(subkeyName, False)
             Try
-                Dim dstSubkey As Microsoft.Win32.RegistryKey = dst.CreateSubKey(subkeyName)
-                CopyTo(srcSubkey, dstSubkey)
+                Using dstSubkey As Microsoft.Win32.RegistryKey = dst.CreateSubKey(subkeyName)
+                    CopyTo(srcSubkey, dstSubkey)
+                End Using
                 ' Опасно опускать здесь секцию Finally: приведёт к утечки реестровых временных дескрипторов.
             Finally
                 If Not srcSubkey Is Nothing Then srcSubkey.Dispose()

@@ -32,12 +32,13 @@ Partial Public Class NetworkFR
                     Case "ZReport"
                         _comApplication.PrintReportWithCleaning()
                     Case "TEST"
-                        ' Now is read separately for the date and the time. A call near
-                        ' midnight can set one day's date with the next day's time.
-                        _comApplication.Date = Now
+                        ' Now is read once, so that the date and the time come from the same
+                        ' moment even near midnight.
+                        Dim moment As Date = Now
+                        _comApplication.Date = moment
                         _comApplication.SetDate()
                         _comApplication.ConfirmDate()
-                        _comApplication.Time = Now
+                        _comApplication.Time = moment
                         _comApplication.SetTime()
                     Case "GoodsReceipt"
                         Dim Amount As Integer = 0
@@ -61,6 +62,7 @@ Partial Public Class NetworkFR
                         For CashierNumber = 1 To CashierCount
                             _comApplication.Password = CashierNumber
                             _comApplication.SinglePayment()
+                            If CInt(_comApplication.ResultCode) <> 0 Then Exit For
                             ' CInt rounds to the nearest integer with ties to even, so 10.5
                             ' becomes 10. It throws OverflowException beyond the Integer
                             ' range.
@@ -87,7 +89,8 @@ Partial Public Class NetworkFR
                             root.Attributes.Append(attr)
                         Next
 
-                        ' The result code is read once, after the last cashier query.
+                        ' The loop stops at the first failed cashier query, so this result code is
+                        ' that query's, or else the last one's.
                         Success = CInt(_comApplication.ResultCode)
                         ErrorDescription = _comApplication.ResultCodeDescription.ToString
                         If Success <> 0 Then 'Есть ошибка
@@ -130,7 +133,7 @@ Partial Public Class NetworkFR
                 Return Success.ToString & ";" & Translit(ErrorDescription)
 
             Catch ex As Exception
-                _comApplication.DisConnect()
+                If _comApplication IsNot Nothing Then _comApplication.DisConnect()
                 _comApplication = Nothing
                 ' This reply has no numeric code, only "!" and the exception text.
                 Return "!" & Translit(ex.ToString)

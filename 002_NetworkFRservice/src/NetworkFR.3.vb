@@ -61,9 +61,9 @@ Partial Public Class NetworkFR
                 Dim AttributeXML As XmlAttribute
 
                 ' Driver properties reflect the last status command, so the short status query
-                ' must run before the short properties are read.
-                _comApplication.GetShortECRStatus()
+                ' must be the last one before the short properties are read.
                 Dim resultcode As Object = _comApplication.GetECRStatus()
+                _comApplication.GetShortECRStatus()
                 For Each ab As String In PropertiesStatusCodes
                     ' This reads the property by name through late binding. A name the driver
                     ' lacks throws, and the whole call then returns the error text instead of

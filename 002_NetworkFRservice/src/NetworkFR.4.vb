@@ -156,23 +156,18 @@ Partial Public Class NetworkFR
                                 CallByName(_comApplication, StringTable.StringLookup.GetString(3804), CallType.Let, System.Convert.ToDouble(row(StringTable.StringLookup.GetString(3708))))
                                 CallByName(_comApplication, StringTable.StringLookup.GetString(3818), CallType.Let, System.Convert.ToInt32(row(StringTable.StringLookup.GetString(3722))))
                                 ' A DBNull cell passes this test because it is not Nothing. CStr
-                                ' then throws, and the empty Catch skips all four settings.
+                                ' then throws, and the Catch of the whole call answers the error,
+                                ' so no line is registered with another line's tax.
                                 If row(StringTable.StringLookup.GetString(3842)) IsNot Nothing Then
-                                    Try
-
-                                        Dim strVAT As String = CStr(row(StringTable.StringLookup.GetString(3842)))
-                                        ' Characters 1 to 4 are used and character 0 is skipped.
-                                        ' With "abcde", the values b, c, d, e are sent. With
-                                        ' "abc", only b and c are sent before the index error
-                                        ' stops the rest silently.
-                                        Dim znacVAT As Char() = strVAT.ToCharArray()
-                                        CallByName(_comApplication, StringTable.StringLookup.GetString(3852), CallType.Let, znacVAT(1))
-                                        CallByName(_comApplication, StringTable.StringLookup.GetString(3864), CallType.Let, znacVAT(2))
-                                        CallByName(_comApplication, StringTable.StringLookup.GetString(3876), CallType.Let, znacVAT(3))
-                                        CallByName(_comApplication, StringTable.StringLookup.GetString(3888), CallType.Let, znacVAT(4))
-
-                                    Catch
-                                    End Try
+                                    Dim strVAT As String = CStr(row(StringTable.StringLookup.GetString(3842)))
+                                    ' Characters 1 to 4 are used and character 0 is skipped.
+                                    ' With "abcde", the values b, c, d, e are sent. With
+                                    ' "abc", the index error ends the call in its Catch.
+                                    Dim znacVAT As Char() = strVAT.ToCharArray()
+                                    CallByName(_comApplication, StringTable.StringLookup.GetString(3852), CallType.Let, znacVAT(1))
+                                    CallByName(_comApplication, StringTable.StringLookup.GetString(3864), CallType.Let, znacVAT(2))
+                                    CallByName(_comApplication, StringTable.StringLookup.GetString(3876), CallType.Let, znacVAT(3))
+                                    CallByName(_comApplication, StringTable.StringLookup.GetString(3888), CallType.Let, znacVAT(4))
                                 End If
                                 ' Each kind uses the same order as the 0 to 3 mapping above. An
                                 ' unmatched Kind registers nothing, but the error check still
@@ -243,17 +238,12 @@ Partial Public Class NetworkFR
                                         CallByName(_comApplication, StringTable.StringLookup.GetString(3514), CallType.Let, System.Convert.ToDouble(row(StringTable.StringLookup.GetString(3708))))
 
                                         If row(StringTable.StringLookup.GetString(3842)) IsNot Nothing Then
-                                            Try
-                                                Dim strVAT As String = CStr(row(StringTable.StringLookup.GetString(3842)))
-                                                Dim znacVAT As Char() = strVAT.ToCharArray()
-                                                CallByName(_comApplication, StringTable.StringLookup.GetString(3852), CallType.Let, znacVAT(1))
-                                                CallByName(_comApplication, StringTable.StringLookup.GetString(3864), CallType.Let, znacVAT(2))
-                                                CallByName(_comApplication, StringTable.StringLookup.GetString(3876), CallType.Let, znacVAT(3))
-                                                CallByName(_comApplication, StringTable.StringLookup.GetString(3888), CallType.Let, znacVAT(4))
-
-                                            Catch ex As Exception
-
-                                            End Try
+                                            Dim strVAT As String = CStr(row(StringTable.StringLookup.GetString(3842)))
+                                            Dim znacVAT As Char() = strVAT.ToCharArray()
+                                            CallByName(_comApplication, StringTable.StringLookup.GetString(3852), CallType.Let, znacVAT(1))
+                                            CallByName(_comApplication, StringTable.StringLookup.GetString(3864), CallType.Let, znacVAT(2))
+                                            CallByName(_comApplication, StringTable.StringLookup.GetString(3876), CallType.Let, znacVAT(3))
+                                            CallByName(_comApplication, StringTable.StringLookup.GetString(3888), CallType.Let, znacVAT(4))
                                         End If
                                         CallByName(_comApplication, StringTable.StringLookup.GetString(4116), CallType.Method)
                                         dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get) ' Проверка на ошибки

@@ -95,7 +95,7 @@ Partial Public Class NetworkFR
                     valz = mycheckcont.ToString() & StringTable.StringLookup.GetString(1326) & Translit(mycheckcontstr)
                 End If
             Catch ex As Exception
-                CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
+                If _comApplication IsNot Nothing Then CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                 _comApplication = Nothing
                 ' The result is prefix 916 followed by the transliterated full exception text,
                 ' including its stack trace.

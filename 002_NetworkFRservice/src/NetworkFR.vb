@@ -103,6 +103,7 @@ Partial Class NetworkFR
             Catch ex As Exception
                 WriteLog("Frontol Library registration error: " & ex.ToString, 1)
                 _host.Stop()
+                Exit Sub
             End Try
 
             While True
@@ -221,6 +222,9 @@ Partial Class NetworkFR
                 streamWriter.Close()
 
             Catch ex As Exception
+                datas = System.Text.Encoding.UTF8.GetBytes("!" & Translit(ex.ToString))
+                context.Response.OutputStream.Write(datas, 0, datas.Length)
+                context.Response.Close()
             End Try
 
         End Sub
