@@ -62,7 +62,6 @@ Partial Public Class NetworkFR
 
                 ' Driver properties reflect the last status command, so the short status query
                 ' must be the last one before the short properties are read.
-                Dim resultcode As Object = _comApplication.GetECRStatus()
                 _comApplication.GetShortECRStatus()
                 For Each ab As String In PropertiesStatusCodes
                     ' This reads the property by name through late binding. A name the driver
