@@ -11,16 +11,20 @@ Public Class FRsettingTests
     Dim answer As DialogResult = DialogResult.OK
 
     ''' <summary>
-    ''' Opens the window as the program does; every modal window over it (the driver's settings,
-    ''' the message box) is answered with OK, or with the answer that a test sets.
+    ''' Every modal window over the form (the driver's settings, the message box) is answered with
+    ''' OK, or with the answer that a test sets.
     ''' </summary>
-    Function Open() As FRsetting.frsetting
+    Public Sub New()
         AddHandler answering.Tick, Sub()
                                        For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList()
                                            answered.Add(dialog)
                                            dialog.DialogResult = answer
                                        Next
                                    End Sub
+    End Sub
+
+    ''' <summary>Opens the window as the program does.</summary>
+    Function Open() As FRsetting.frsetting
         answering.Start()
         Dim window As New FRsetting.frsetting
         window.Show()
