@@ -26,15 +26,10 @@ Partial Public Class NetworkFR
         ''' </summary>
         Public Function PrintCheck(ByVal tabznach As DataTable) As String
 
-            Dim dategive As Integer
+            Dim resultCode As Integer
 
-            Dim priceF As Double = 0
-            Dim kol As Double = 0
-            Dim Summins As Double = 0
-            Dim pricePos As Double = 0
-
-            dategive = 0
-            Dim mister As String = ""
+            resultCode = 0
+            Dim resultDescription As String = ""
 
             Try
 
@@ -119,16 +114,16 @@ Partial Public Class NetworkFR
                         ' This error-code and text pair is read after every driver step. Any
                         ' nonzero code ends the call with GetString(916) & code & GetString(1326)
                         ' & transliterated text.
-                        dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
+                        resultCode = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
 
-                        mister = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
+                        resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
 
-                        If dategive <> 0 Then
+                        If resultCode <> 0 Then
 
                             CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                             _comApplication = Nothing
 
-                            Return StringTable.StringLookup.GetString(916) & dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister)
+                            Return StringTable.StringLookup.GetString(916) & resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
                         End If
 
                         ' All rows are sent in table order. A failure partway returns at once, and
@@ -187,14 +182,14 @@ Partial Public Class NetworkFR
 
                                 End If
 
-                                dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
-                                mister = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
+                                resultCode = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
+                                resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
 
-                                If dategive <> 0 Then
+                                If resultCode <> 0 Then
 
                                     CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                                     _comApplication = Nothing
-                                    Return StringTable.StringLookup.GetString(916) & dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister)
+                                    Return StringTable.StringLookup.GetString(916) & resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
 
                                 End If
                             Else
@@ -218,13 +213,13 @@ Partial Public Class NetworkFR
                                         CallByName(_comApplication, StringTable.StringLookup.GetString(4074), CallType.Method)
                                     End If
 
-                                    dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
-                                    mister = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
-                                    If dategive <> 0 Then
+                                    resultCode = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
+                                    resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
+                                    If resultCode <> 0 Then
 
                                         CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                                         _comApplication = Nothing
-                                        Return StringTable.StringLookup.GetString(916) & dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister)
+                                        Return StringTable.StringLookup.GetString(916) & resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
 
                                     End If
                                 Else
@@ -246,15 +241,15 @@ Partial Public Class NetworkFR
                                             CallByName(_comApplication, StringTable.StringLookup.GetString(3888), CallType.Let, znacVAT(4))
                                         End If
                                         CallByName(_comApplication, StringTable.StringLookup.GetString(4116), CallType.Method)
-                                        dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get) ' Проверка на ошибки
+                                        resultCode = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get) ' Проверка на ошибки
 
-                                        mister = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
+                                        resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
 
-                                        If dategive <> 0 Then
+                                        If resultCode <> 0 Then
 
                                             CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                                             _comApplication = Nothing
-                                            Return StringTable.StringLookup.GetString(916) & dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister)
+                                            Return StringTable.StringLookup.GetString(916) & resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
                                         End If
                                     Else
 
@@ -297,15 +292,15 @@ Partial Public Class NetworkFR
                         CallByName(_comApplication, StringTable.StringLookup.GetString(4348), CallType.Method)
                     End If
                 End If
-1:              dategive = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
-                mister = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
+                resultCode = CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get)
+                resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString
                 ' This is the single error check for both the short Kind path and the closing
                 ' path.
-                If dategive <> 0 Then
+                If resultCode <> 0 Then
 
                     CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                     _comApplication = Nothing
-                    Return StringTable.StringLookup.GetString(916) & dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister)
+                    Return StringTable.StringLookup.GetString(916) & resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
                 End If
 
                 ' Name GetString(482) skips this step entirely. Any value other than 476 or 482
@@ -328,7 +323,7 @@ Partial Public Class NetworkFR
                 CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                 _comApplication = Nothing
 
-                Return dategive.ToString & StringTable.StringLookup.GetString(1326) & Translit(mister) & StringTable.StringLookup.GetString(4410) & firstNumber & StringTable.StringLookup.GetString(4422) & secondNumber & StringTable.StringLookup.GetString(4440) & thirdNumber
+                Return resultCode.ToString & StringTable.StringLookup.GetString(1326) & Translit(resultDescription) & StringTable.StringLookup.GetString(4410) & firstNumber & StringTable.StringLookup.GetString(4422) & secondNumber & StringTable.StringLookup.GetString(4440) & thirdNumber
 
 
             Catch ex As Exception

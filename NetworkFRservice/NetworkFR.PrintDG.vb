@@ -14,8 +14,8 @@ Partial Public Class NetworkFR
         Public Function PrintDG(ByVal tabznach As DataTable) As String
             Dim valz As String
             Try
-                Dim mycheckcont As Integer = 0
-                Dim mycheckcontstr As String = ""
+                Dim resultCode As Integer = 0
+                Dim resultDescription As String = ""
                 ' Every member name comes from the string table, so a wrong index fails only at
                 ' run time and ends in the Catch below.
                 _comApplication = CreateObject(StringTable.StringLookup.GetString(92), "")
@@ -87,12 +87,12 @@ Partial Public Class NetworkFR
                     End If
                     ' Both values are read before disconnecting, because the object is released
                     ' right after.
-                    mycheckcont = CInt(CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get))
-                    mycheckcontstr = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString()
+                    resultCode = CInt(CallByName(_comApplication, StringTable.StringLookup.GetString(1256), CallType.Get))
+                    resultDescription = CallByName(_comApplication, StringTable.StringLookup.GetString(1280), CallType.Get).ToString()
                     CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
                     _comApplication = Nothing
 
-                    valz = mycheckcont.ToString() & StringTable.StringLookup.GetString(1326) & Translit(mycheckcontstr)
+                    valz = resultCode.ToString() & StringTable.StringLookup.GetString(1326) & Translit(resultDescription)
                 End If
             Catch ex As Exception
                 If _comApplication IsNot Nothing Then CallByName(_comApplication, StringTable.StringLookup.GetString(750), CallType.Method)
