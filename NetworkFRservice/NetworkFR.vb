@@ -93,10 +93,10 @@ Partial Class NetworkFR
     Class Server
         Dim _listener As System.Net.HttpListener
         Dim _host As Object
-        Sub New(ByVal Port As Integer, ByVal main_pot2 As Object)
+        Sub New(ByVal Port As Integer, ByVal host As Object)
 
             Try
-                _host = main_pot2
+                _host = host
                 _listener = New System.Net.HttpListener
                 _listener.Prefixes.Add("http://*:" & Port.ToString & "/")
                 _listener.Start()
@@ -123,11 +123,10 @@ Partial Class NetworkFR
 
             Dim EventSourceName As String = "NetworkFR"
             Dim LogName As String = "Application"
-            Dim message As String = text
             If Not System.Diagnostics.EventLog.SourceExists(EventSourceName) Then
                 System.Diagnostics.EventLog.CreateEventSource(EventSourceName, LogName)
             End If
-            System.Diagnostics.EventLog.WriteEntry(EventSourceName, message, EventLogEntryType.Warning, code)
+            System.Diagnostics.EventLog.WriteEntry(EventSourceName, text, EventLogEntryType.Warning, code)
 
         End Sub
     End Class
@@ -155,14 +154,13 @@ Partial Class NetworkFR
         Dim _outputText As String
         Dim _comApplication As Object
 
-        Public Sub New(ByVal context As System.Net.HttpListenerContext, ByVal form1s As Object)
+        Public Sub New(ByVal context As System.Net.HttpListenerContext, ByVal host As Object)
 
             Dim SearchResult As String = "OK"
             Dim reqField As System.Net.HttpListenerRequest
 
             Dim body As System.IO.Stream
             Dim datas() As Byte
-            Dim encoding As System.Text.Encoding
             Dim streamWriter As System.IO.Stream
             Dim streamReader As System.IO.StreamReader
             Dim nam As String
@@ -172,7 +170,6 @@ Partial Class NetworkFR
 
                 reqField = context.Request
                 body = reqField.InputStream
-                encoding = reqField.ContentEncoding
                 streamReader = New System.IO.StreamReader(body, System.Text.Encoding.UTF8)
                 nam = streamReader.ReadToEnd
                 body.Close()
@@ -212,10 +209,7 @@ Partial Class NetworkFR
                 Dim response As System.Net.HttpListenerResponse
                 response = context.Response
 
-                Dim resp As String
-                resp = SearchResult
-
-                datas = System.Text.Encoding.UTF8.GetBytes(resp)
+                datas = System.Text.Encoding.UTF8.GetBytes(SearchResult)
                 response.ContentLength64 = datas.Length
                 streamWriter = response.OutputStream
                 streamWriter.Write(datas, 0, datas.Length)
