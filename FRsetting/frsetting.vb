@@ -27,7 +27,7 @@ Public Class frsetting
             If Not p Is Nothing Then p.Dispose()
         End Try
         Dim RegCU As Microsoft.Win32.RegistryKey
-        Dim RegLM As Microsoft.Win32.RegistryKey
+        Dim RegLocalSystem As Microsoft.Win32.RegistryKey
 
 
 
@@ -37,10 +37,10 @@ Public Class frsetting
             RegCU = Registry.CurrentUser.OpenSubKey("Software\ShtrihM\")
             ' .DEFAULT under HKEY_USERS is the LocalSystem account's hive; CreateSubKey opens the key
             ' if it already exists.
-            RegLM = Registry.Users.CreateSubKey(".DEFAULT\Software\ShtrihM\")
-            frsetting.CopyTo(RegCU, RegLM)
+            RegLocalSystem = Registry.Users.CreateSubKey(".DEFAULT\Software\ShtrihM\")
+            frsetting.CopyTo(RegCU, RegLocalSystem)
             RegCU.Close()
-            RegLM.Close()
+            RegLocalSystem.Close()
         Finally
             Try
                 p.StartInfo.UseShellExecute = False
